@@ -26,7 +26,7 @@ Public Class Form1
     Private Sub btnCarregar_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnCarregar.Click
         Dim cb As SqlCommandBuilder
         'cria uma connection ao banco de dados
-        Dim parametro As String = "Data Source=(LocalDB)\v11.0;Initial Catalog=Northwind;Integrated Security=True"
+        Dim parametro As String = My.Settings.NorthwindConnectionString
         conn = New SqlConnection(parametro)
 
         'Query Sql que pegaremos do banco de dados

@@ -43,6 +43,16 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,1433;Initial Catalog=Northwind;User ID=northwind;Password=northwind")>  _
+        Public ReadOnly Property NorthwindConnectionString() As String
+            Get
+                Return CType(Me("NorthwindConnectionString"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
