@@ -15,7 +15,7 @@ Public Class Form1
             ' Before Carregar runs, ds is Nothing, so this throws and the Catch shows the error.
             table = ds.Tables.Item("Orders")
             ' Commits the row still being edited, so da.Update sees that change too.
-            dgvDados.BindingContext(table).EndCurrentEdit()
+            bsource.EndEdit()
             da.Update(table)
             MessageBox.Show("Banco de dados Atualizado com sucesso", "Atualizado", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
         Catch ex As Exception
@@ -34,7 +34,7 @@ Public Class Form1
 
         'Utilizamos um dataAdapter da Classe SqlClient, que utiliza uma connection e um comando em seu construtor
         da = New SqlDataAdapter(sql, conn)
-        ' Since the connection is already open, Fill leaves it open afterwards.
+        ' Since the connection is already open, Fill leaves it open afterwards, so it is closed after Fill.
         conn.Open()
 
         'Cria um dataset que será utilizado para preencher a tabela.
@@ -47,6 +47,7 @@ Public Class Form1
 
         'Transfere os dados para o dataAdapter e depois ao dataset.
         da.Fill(ds, "Orders")
+        conn.Close()
 
         bsource.DataSource = ds.Tables("Orders")
         'Transfere os dados ao dataGridView
@@ -103,8 +104,8 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Rows.Count includes the blank new row, whose Freight is Nothing and adds 0. Two rows of 10.5
-    ''' and 4.5 give 15.
+    ''' Rows.Count includes the blank new row, whose Freight is Nothing and adds 0, as does a Freight left
+    ''' blank (DBNull). Two rows of 10.5 and 4.5 give 15.
     ''' </summary>
     Private Function CalcularValorTotal() As Double
         Dim total As Double = 0D 'total
@@ -114,7 +115,7 @@ Public Class Form1
         For contador = 0 To dgvDados.Rows.Count - 1
             ' adiciona o valor na coluna Freight do dataGridView
             ' à total
-            total += Convert.ToDouble(dgvDados.Rows(contador).Cells("Freight").Value)
+            If Not IsDBNull(dgvDados.Rows(contador).Cells("Freight").Value) Then total += Convert.ToDouble(dgvDados.Rows(contador).Cells("Freight").Value)
         Next
 
         Return total

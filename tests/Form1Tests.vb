@@ -91,11 +91,17 @@ Public Class Form1Tests
         added("ShipCountry") = "Italy"
         added.EndEdit()
         Assert.Equal({"Deletar ?"}, Answer(DialogResult.Yes, Sub() Delete(1)))
+        ' A row still in edit through the BindingSource is saved too.
+        Dim source = CType(form.dgvDados.DataSource, BindingSource)
+        source.Position = 3
+        CType(source.Current, DataRowView).BeginEdit()
+        CType(source.Current, DataRowView)("ShipName") = "Pendente"
         Assert.Equal({"Atualizado"}, Answer(DialogResult.OK, AddressOf form.btnSalvar.PerformClick))
-        Dim saved = Query("SELECT OrderID, ShipCountry FROM Orders")
+        Dim saved = Query("SELECT OrderID, ShipName, ShipCountry FROM Orders")
         Assert.Equal("Spain", saved.Select("OrderID = 10250")(0)("ShipCountry"))
         Assert.Equal("Italy", saved.Select("OrderID = 11000")(0)("ShipCountry"))
         Assert.Empty(saved.Select("OrderID = 10249"))
+        Assert.Equal("Pendente", saved.Select("OrderID = 10252")(0)("ShipName"))
     End Sub
 
     <Fact>
@@ -126,6 +132,8 @@ Public Class Form1Tests
         form.btnCalcularValorTotal.PerformClick()
         Assert.Equal("vazio", form.txtValorTotal.Text)
         form.btnCarregar.PerformClick()
+        ' A new row with its Freight left blank adds 0.
+        CType(form.dgvDados.DataSource, BindingSource).AddNew()
         form.btnCalcularValorTotal.PerformClick()
         Dim total = CDbl(Query("SELECT Freight FROM Orders").Compute("SUM(Freight)", ""))
         Assert.Equal(total.ToString("c"), form.txtValorTotal.Text)
