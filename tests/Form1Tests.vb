@@ -86,13 +86,13 @@ Public Class Form1Tests
         form.btnCarregar.PerformClick()
         Assert.True(Type(2, "ShipCountry", "Spain"))
         ' Mono's DataGridView fails when a row is typed into its new row, so the row goes in through the grid's BindingSource.
-        Dim added = CType(CType(form.dgvDados.DataSource, BindingSource).AddNew(), DataRowView)
+        Dim source = CType(form.dgvDados.DataSource, BindingSource)
+        Dim added = CType(source.AddNew(), DataRowView)
         added("OrderID") = 11000
         added("ShipCountry") = "Italy"
         added.EndEdit()
         Assert.Equal({"Deletar ?"}, Answer(DialogResult.Yes, Sub() Delete(1)))
         ' A row still in edit through the BindingSource is saved too.
-        Dim source = CType(form.dgvDados.DataSource, BindingSource)
         source.Position = 3
         CType(source.Current, DataRowView).BeginEdit()
         CType(source.Current, DataRowView)("ShipName") = "Pendente"
