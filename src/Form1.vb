@@ -108,8 +108,8 @@ Public Class Form1
     ''' blank (DBNull). Two rows of 10.5 and 4.5 give 15.
     ''' </summary>
     Private Function CalcularValorTotal() As Double
-        Dim total As Double = 0D 'total
-        Dim contador As Integer = 0 'contador
+        Dim total As Double = 0
+        Dim contador As Integer = 0
 
         ' loop através de cada linha do DataGridView
         For contador = 0 To dgvDados.Rows.Count - 1
